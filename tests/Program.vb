@@ -4,16 +4,19 @@ Imports 染整行业染化料管理系统
 
 ''' <summary>Starts the program on a fresh dye_rl and answers its windows as a user would.</summary>
 Module Program
-    ' Two dyes in storage 1; stocktake 1 in November (its middle row without margin), stocktake 2
-    ' in December with one empty row, a loss bill already month-ended in October.
+    ' Two dyes in stock; stocktake 1 in November (its middle row without margin), stocktake 2 in
+    ' December with one empty row, loss bills of October (month-ended) and November; employee 2 has
+    ' a user who is no administrator, employee 3 none.
     Public Const Data = "
+insert into t_Employee values (2, '张三', 'ZS', 0), (3, '王五', 'WW', 0);
+insert into t_User values (2, 'zhang', '123', 2, 0);
 insert into Base_Storage values (1, '原料仓'), (2, '成品仓');
 insert into Base_Dye (FID, FName) values (1, '活性红'), (2, '活性黄'), (3, '活性蓝');
 insert into Dye_Stock values (1, 1, 10, 100, 7, 70), (2, 1, 5, 50, 9, 90);
 insert into Dye_PointStock values ('2026-10-31', 1, 1, 10, 100);
 insert into Bill_DyeCheck_Base (FBillID, FBillNo, FDate, FStorageID) values (1, 'PD1', '2026-11-15', 1), (2, 'PD2', '2026-12-05', 1);
 insert into Bill_DyeCheck_Detail values (1, 1, 1, 10, -2, -20), (1, 2, 2, 10, 0, 0), (1, 3, 3, 5, 1, 5), (2, 1, 0, 0, 0, 0);
-insert into Bill_DyeLoss_Base (FBillID, FBillNo, FBillType, FDate, FStorageID, FPeriod) values (9, 'DyeLoss9', 'DyeLoss', '2026-10-20', 1, '202610');
+insert into Bill_DyeLoss_Base (FBillID, FBillNo, FBillType, FDate, FStorageID, FPeriod) values (9, 'DyeLoss9', 'DyeLoss', '2026-10-20', 1, '202610'), (8, 'DyeLoss8', 'DyeLoss', '2026-11-01', 1, '000000');
 insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
 
     ''' <summary>Every window answered, in order.</summary>
@@ -21,7 +24,9 @@ insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
     Private Answers As Queue(Of Action(Of Form))
     Private WithEvents Clock As Timer
 
-    Public Sub Reset(Optional Sql As String = Data)
+    ''' <summary>A fresh dye_rl, and a fresh user folder for the trial's first use.</summary>
+    Public Sub Reset()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName)
         Dim server = Environment.GetEnvironmentVariable("EASY_SERVER")
         Using c As New Npgsql.NpgsqlConnection(server & ";Database=postgres")
             c.Open()
@@ -30,7 +35,7 @@ insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
         End Using
         Using c As New Npgsql.NpgsqlConnection(server & ";Database=dye_rl")
             c.Open()
-            Call New Npgsql.NpgsqlCommand(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dye_rl.sql")) & Sql, c).ExecuteNonQuery()
+            Call New Npgsql.NpgsqlCommand(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dye_rl.sql")) & Data, c).ExecuteNonQuery()
         End Using
     End Sub
 
@@ -78,6 +83,13 @@ insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
     Public Function Menu(Command As String) As Action(Of Form)
         Return Sub(f) f.MainMenuStrip.Items(Command).PerformClick()
     End Function
+
+    Public Sub MonthEnd(Month As Date)
+        Start("admin", "admin", Menu("SetMonthEnd"), Sub(f)
+                                                          f.Controls.OfType(Of DateTimePicker).First().Value = Month
+                                                          Press(f)
+                                                      End Sub)
+    End Sub
 
     Public Sub Press(f As Form)
         f.Controls.OfType(Of Button).First().PerformClick()
