@@ -4,9 +4,8 @@ Imports 染整行业染化料管理系统
 
 ''' <summary>Starts the program on a fresh dye_rl and answers its windows as a user would.</summary>
 Module Program
-    ' Two dyes in stock; stocktake 1 in November (its middle row without margin), stocktake 2 in
-    ' December with one empty row, loss bills of October (month-ended) and November; employee 2 has
-    ' a user who is no administrator, employee 3 none.
+    ' Stocktake 1 (its middle row without margin) and loss bill 8 in November, stocktake 2 with one
+    ' empty row in December, loss bill 9 month-ended; user 2 is no administrator.
     Public Const Data = "
 insert into t_Employee values (2, '张三', 'ZS', 0), (3, '王五', 'WW', 0);
 insert into t_User values (2, 'zhang', '123', 2, 0);
@@ -32,14 +31,12 @@ insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
             c.Open()
             Call New Npgsql.NpgsqlCommand("drop database if exists dye_rl with (force)", c).ExecuteNonQuery()
             Call New Npgsql.NpgsqlCommand("create database dye_rl", c).ExecuteNonQuery()
-        End Using
-        Using c As New Npgsql.NpgsqlConnection(server & ";Database=dye_rl")
-            c.Open()
+            c.ChangeDatabase("dye_rl")
             Call New Npgsql.NpgsqlCommand(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dye_rl.sql")) & Data, c).ExecuteNonQuery()
         End Using
     End Sub
 
-    ''' <summary>Each window that comes up takes the next answer; one left without an answer is closed.</summary>
+    ''' <summary>Each window that comes up takes the next answer; when none are left, windows are closed.</summary>
     Public Sub Answer(ParamArray Acts() As Action(Of Form))
         Seen.Clear()
         Answers = New Queue(Of Action(Of Form))(Acts)
@@ -50,23 +47,19 @@ insert into Bill_DyeLoss_Detail values (9, 1, 1, 1, 10, 10);"
     Private Sub Clock_Tick(sender As Object, e As EventArgs) Handles Clock.Tick
         If Application.OpenForms.Count = 0 Then Return
         Dim f = Application.OpenForms(Application.OpenForms.Count - 1)
-        If Not f.Visible OrElse Seen.Contains(f) Then Return
-        Seen.Add(f)
+        If Not f.Visible OrElse Seen.Contains(f) AndAlso Answers.Count > 0 Then Return
+        If Not Seen.Contains(f) Then Seen.Add(f)
         f.BeginInvoke(If(Answers.Count > 0, Answers.Dequeue(), Sub(x As Form) x.Close()), f)
     End Sub
 
-    ''' <summary>Logs in through ModMain.Main and runs Act on the main window, then closes it.</summary>
-    Public Sub Start(User As String, Password As String, Act As Action(Of Form), ParamArray Acts() As Action(Of Form))
-        Dim closing As Action(Of Form) = Sub(f)
-                                             Act(f)
-                                             f.Close()
-                                         End Sub
-        Answer({Typed(User), Typed(Password), closing}.Concat(Acts).ToArray())
+    ''' <summary>Logs in through ModMain.Main; the answers after the login's start with the main window.</summary>
+    Public Sub Start(User As String, Password As String, ParamArray Acts() As Action(Of Form))
+        Answer({Typed(User), Typed(Password)}.Concat(Acts).ToArray())
         ModMain.Main()
     End Sub
 
     Public Sub Login()
-        Start("admin", "admin", Sub(f) Return)
+        Start("admin", "admin")
     End Sub
 
     Public Function Typed(Text As String) As Action(Of Form)

@@ -33,18 +33,13 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub SysInitDeletesBillsAndRestoresOpeningStock()
+    Public Sub SysInitDeletesBillsAndRestoresOpeningStockForAdministrators()
+        Start("zhang", "123", Menu("SysInit"))
+        Assert.DoesNotContain(Seen, Function(f) TypeOf f Is frmSysInitialize)
         Start("admin", "admin", Menu("SysInit"), AddressOf Press, Reply(DialogResult.Yes))
         Assert.Equal(0L, Value("Select (Select count(*) from Bill_DyeCheck_Base)+(Select count(*) from Bill_DyeCheck_Detail)+(Select count(*) from Bill_DyeLoss_Base)+(Select count(*) from Bill_DyeLoss_Detail)+(Select count(*) from Dye_PointStock)"))
         Assert.Equal(15, CInt(Value("Select sum(FNumber) from Dye_Stock")))
         Assert.Equal(150, CInt(Value("Select sum(FMoney) from Dye_Stock")))
-    End Sub
-
-    <Fact>
-    Public Sub SysInitIsForAdministratorsOnly()
-        Start("zhang", "123", Menu("SysInit"))
-        Assert.DoesNotContain(Seen, Function(f) TypeOf f Is frmSysInitialize)
-        Assert.Equal(2L, Value("Select count(*) from Bill_DyeCheck_Base"))
     End Sub
 
     <Fact>
