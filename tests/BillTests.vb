@@ -10,14 +10,15 @@ Public Class BillTests
     Public Sub CheckedStocktakeMakesItsLossBill()
         Dim head = "Select FBillID || FBillNo || FCheckBillID || FRemark from Bill_DyeLoss_Base Where FCheckBillID=1"
         Dim lines = "Select string_agg(FOrder || ':' || FMaterielID || ':' || FNumber::int || ':' || FMoney::int, ',' order by FOrder) from Bill_DyeLoss_Detail Where FBillID=10"
+        Dim expectedHead = "10DyeLoss11由盘点单PD1自动生成的损溢单，不能对它修改或删除！"
         Assert.True(EasyBill.Check("DyeCheck", 1))
-        Assert.Equal("10DyeLoss11由盘点单PD1自动生成的损溢单，不能对它修改或删除！", Value(head))
+        Assert.Equal(expectedHead, Value(head))
         Assert.Equal("1:1:-2:-20,3:3:1:5", Value(lines))
         Assert.Equal(10, Value("Select FLossBillID from Bill_DyeCheck_Base Where FBillID=1"))
         Cnn.Execute("Update Bill_DyeCheck_Detail set FMarginNumber=4 Where FOrder=3")
         Assert.True(EasyBill.UnCheck("DyeCheck", 1))
         Assert.True(EasyBill.Check("DyeCheck", 1))
-        Assert.Equal("10DyeLoss11由盘点单PD1自动生成的损溢单，不能对它修改或删除！", Value(head))
+        Assert.Equal(expectedHead, Value(head))
         Assert.Equal("1:1:-2:-20,3:3:4:5", Value(lines))
     End Sub
 

@@ -9,7 +9,7 @@ Module Program
     Public Const Data = "
 insert into t_Employee values (2, '张三', 'ZS', 0), (3, '王五', 'WW', 0);
 insert into t_User values (2, 'zhang', '123', 2, 0);
-insert into Base_Storage values (1, '原料仓'), (2, '成品仓');
+insert into Base_Storage values (1, '原料仓');
 insert into Base_Dye (FID, FName) values (1, '活性红'), (2, '活性黄'), (3, '活性蓝');
 insert into Dye_Stock values (1, 1, 10, 100, 7, 70), (2, 1, 5, 50, 9, 90);
 insert into Dye_PointStock values ('2026-10-31', 1, 1, 10, 100);
