@@ -195,7 +195,7 @@ Namespace EasyUser
             Dim file = IO.Path.Combine(IO.Directory.CreateDirectory(folder).FullName, SoftKey & ".first")
             If Not IO.File.Exists(file) Then IO.File.WriteAllText(file, Today.ToString("yyyy-MM-dd"))
             Dim left = TryDays - (Today - Date.ParseExact(IO.File.ReadAllText(file), "yyyy-MM-dd", Nothing)).Days
-            If left <= 0 Then
+            If left <= 0 OrElse left > TryDays Then
                 MsgBox("试用期已结束，不能再使用本软件！", MsgBoxStyle.Critical, ProgramName)
                 Return False
             ElseIf left <= TryAdvancePromptDays Then
