@@ -34,8 +34,7 @@ Module ModProc
 
     '--单据模板事件
     Private Sub BillEvent_AfterCheck1(ByVal sender As Object, ByVal e As Easy.Win.EasyBill.EventHandler.CancelEventArgs) Handles BillEvent.AfterCheck1
-        Dim token As String = e.TemplateID
-        If token = "DyeCheck" Then
+        If e.TemplateID = "DyeCheck" Then
             ' Zero means no loss bill was generated yet for this stocktake.
             Dim FLossBillID As Integer = CInt(CType(e.DataWindow, DataWindow).BaseItemValue("FLossBillID"))
             Try
@@ -100,8 +99,7 @@ Module ModProc
     End Sub
     ' 基础资料非活动事件
     Private Sub BillEvent_BaseItemBeforeValueChanged(ByVal sender As Object, ByVal e As Easy.Win.EasyBill.EventHandler.BaseItemBeforeValueChangedEventArgs) Handles BillEvent.BaseItemBeforeValueChanged
-        Dim token As String = e.TemplateID
-        If token = "DyeCheck" AndAlso e.Name = "FStorageID" Then
+        If e.TemplateID = "DyeCheck" AndAlso e.Name = "FStorageID" Then
             ' And binds tighter than Or, so this reads (one row with a material) Or (more than one
             ' row); a single blank row changes storage without asking.
             If CType(e.DataWindow, DataWindow).Grid.Rows.Count = 1 AndAlso CType(e.DataWindow, DataWindow).Grid.Item(0, "FMaterielID", Easy.Win.EasyGrid.BufferNameEnum.Primary, True) > 0 Or CType(e.DataWindow, DataWindow).Grid.Rows.Count > 1 Then
@@ -119,8 +117,7 @@ Module ModProc
 
     '--基础资料单据事件
     Private Sub BaseEvent_BasicBeforeDelete(ByVal sender As Object, ByVal e As Easy.Win.EasyBase.EventHandler.BasicDeleteEventArgs) Handles BaseEvent.BasicBeforeDelete
-        Dim token As String = e.ItemClassID
-        If token = "Emp" Then
+        If e.ItemClassID = "Emp" Then
             ' Only physical deletes are blocked; a logical delete passes even when login users
             ' exist.
             If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from t_User Where FEmpID=" & CType(e.ItemID, String)) > 0 Then
@@ -130,7 +127,7 @@ Module ModProc
                 ' The delete is cancelled in batch runs too; only the message is skipped.
                 e.Cancel = True
             End If
-        ElseIf token = "Dye" Then
+        ElseIf e.ItemClassID = "Dye" Then
             ' A dye with any row in Dye_Stock cannot be physically deleted.
             If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from Dye_Stock Where FMaterielID=" & CType(e.ItemID, String)) > 0 Then
                 If Not EasyBase.BatchProcessing Then
@@ -141,15 +138,14 @@ Module ModProc
         End If
     End Sub
     Private Sub BaseEvent_BasicItemPropChanged(ByVal sender As Object, ByVal e As Easy.Win.EasyBase.EventHandler.BasicItemPropChangedEventArgs) Handles BaseEvent.BasicItemPropChanged
-        Dim token As String = e.ItemClassID
-        If token = "Emp" OrElse token = "Mat" OrElse token = "Dye" Then
+        If e.ItemClassID = "Emp" OrElse e.ItemClassID = "Mat" OrElse e.ItemClassID = "Dye" Then
             Select Case e.FieldName
                 Case "FName"
                     ' Employees, materials and dyes spell from FName; providers and clients below
                     ' spell from FShortName.
                     e.DataEditor.ItemValue("FName_Spell") = EasyFC.GetChineseSpell(CType(e.NewValue, String))
             End Select
-        ElseIf token = "Provider" OrElse token = "Client" Then
+        ElseIf e.ItemClassID = "Provider" OrElse e.ItemClassID = "Client" Then
             Select Case e.FieldName
                 Case "FShortName"
                     e.DataEditor.ItemValue("FName_Spell") = EasyFC.GetChineseSpell(CType(e.NewValue, String))
@@ -158,18 +154,17 @@ Module ModProc
 
     End Sub
     Private Sub BaseEvent_OnImportBasicDataItemComplete(ByVal sender As Object, ByVal e As Easy.Win.EasyBase.EventHandler.OnImportBasicDataItemCompleteEventArgs) Handles BaseEvent.OnImportBasicDataItemComplete
-        Dim token As String = e.ItemClassID
-        If token = "Emp" Then
+        If e.ItemClassID = "Emp" Then
             ' The spelling column is FName_Spell in t_Employee but FNameSpell in the other tables;
             ' each import reads the same source name field the editor rule uses.
             Cnn.Execute("Update t_Employee set FName_Spell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from t_Employee Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
-        ElseIf token = "Mat" Then
+        ElseIf e.ItemClassID = "Mat" Then
             Cnn.Execute("Update Base_Materiel set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Materiel Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
-        ElseIf token = "Dye" Then
+        ElseIf e.ItemClassID = "Dye" Then
             Cnn.Execute("Update Base_Dye set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Dye Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
-        ElseIf token = "Client" Then
+        ElseIf e.ItemClassID = "Client" Then
             Cnn.Execute("Update Base_Client set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Client Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
-        ElseIf token = "Provider" Then
+        ElseIf e.ItemClassID = "Provider" Then
             Cnn.Execute("Update Base_Provider set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Provider Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
         End If
 
