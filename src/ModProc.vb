@@ -45,15 +45,15 @@ Module ModProc
                     FBillNo = EasyUser.GetBillNo("DyeLoss", "自动", "", False, True, Easy.Win.EasyUser.DBKeyAddOrEdit.Add, "", "", "此单号已使用！")
                 Else
                     ' 删除原有的单据头和单据体
-                    FBillNo = Cnn.GetSingleValue("Select FBillNo from Bill_DyeLoss_Base Where FBillID=" & CType(FLossBillID, String))
+                    FBillNo = Cnn.GetSingleValue("Select FBillNo from Bill_DyeLoss_Base Where FBillID=" & FLossBillID)
                     ' An existing loss bill is deleted and reinserted under the same ID and
                     ' number, so the FLossBillID stored on the stocktake stays valid.
-                    Cnn.Execute("Delete from Bill_DyeLoss_Base Where FBillID=" & CType(FLossBillID, String))
-                    Cnn.Execute("Delete from Bill_DyeLoss_Detail Where FBillID=" & CType(FLossBillID, String))
+                    Cnn.Execute("Delete from Bill_DyeLoss_Base Where FBillID=" & FLossBillID)
+                    Cnn.Execute("Delete from Bill_DyeLoss_Detail Where FBillID=" & FLossBillID)
                 End If
                 ' 增加单据头
                 Dim sql As String = "Insert into Bill_DyeLoss_Base(FBillID,FBillNo,FBillType,FDate,FStorageID,FMaker,FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FRemark,FCheckBillID)" & _
-                    "Values(" & CType(FLossBillID, String) & ",'" & _
+                    "Values(" & FLossBillID & ",'" & _
                     EasyFC.SQLEncode(FBillNo & "") & "','DyeLoss','" & _
                 EasyFC.SQLEncode(CType(e.DataWindow, DataWindow).BaseItemValue("FDate") & "") & "'," & _
                 CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID") & ",'" & _
@@ -73,7 +73,7 @@ Module ModProc
                         ' FOrder keeps the grid position, so skipped rows leave gaps (rows 0 and 2
                         ' give FOrder 1 and 3).
                         If .Item(idx, "FMarginNumber", Easy.Win.EasyGrid.BufferNameEnum.Primary, True) <> 0 Or .Item(idx, "FMarginMoney", Easy.Win.EasyGrid.BufferNameEnum.Primary, True) <> 0 Then
-                            sql = "Insert into Bill_DyeLoss_Detail(FBillID,FOrder,FMaterielID,FNumber,FPrice,FMoney)values(" & CType(FLossBillID, String) & "," & _
+                            sql = "Insert into Bill_DyeLoss_Detail(FBillID,FOrder,FMaterielID,FNumber,FPrice,FMoney)values(" & FLossBillID & "," & _
                                 idx + 1 & "," & _
                                 .Item(idx, "FMaterielID", Easy.Win.EasyGrid.BufferNameEnum.Primary, True) & "," & _
                                 .Item(idx, "FMarginNumber", Easy.Win.EasyGrid.BufferNameEnum.Primary, True) & "," & _
@@ -84,7 +84,7 @@ Module ModProc
                     Next
                 End With
                 ' 更新盘点单据头的相关引用字段
-                Cnn.Execute("Update Bill_DyeCheck_Base set FLossBillID=" & FLossBillID & " Where FBillID=" & CType(e.BillID, String))
+                Cnn.Execute("Update Bill_DyeCheck_Base set FLossBillID=" & FLossBillID & " Where FBillID=" & e.BillID)
             Catch ex As Exception
                 ' Any failure cancels the check itself, so no stocktake is checked without its
                 ' loss bill.
@@ -120,7 +120,7 @@ Module ModProc
         If e.ItemClassID = "Emp" Then
             ' Only physical deletes are blocked; a logical delete passes even when login users
             ' exist.
-            If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from t_User Where FEmpID=" & CType(e.ItemID, String)) > 0 Then
+            If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from t_User Where FEmpID=" & e.ItemID) > 0 Then
                 If Not EasyBase.BatchProcessing Then
                     MsgBox("该职员建立有相关的操作用户，请先使用管理员身份将该职员的相关用户名删除！", MsgBoxStyle.Exclamation, "提示")
                 End If
@@ -129,7 +129,7 @@ Module ModProc
             End If
         ElseIf e.ItemClassID = "Dye" Then
             ' A dye with any row in Dye_Stock cannot be physically deleted.
-            If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from Dye_Stock Where FMaterielID=" & CType(e.ItemID, String)) > 0 Then
+            If Not e.LogicDelete AndAlso Cnn.GetSingleValue("Select count(*) from Dye_Stock Where FMaterielID=" & e.ItemID) > 0 Then
                 If Not EasyBase.BatchProcessing Then
                     MsgBox("该染料存在期初数，不能删除！", MsgBoxStyle.Exclamation, "提示")
                 End If
@@ -157,15 +157,15 @@ Module ModProc
         If e.ItemClassID = "Emp" Then
             ' The spelling column is FName_Spell in t_Employee but FNameSpell in the other tables;
             ' each import reads the same source name field the editor rule uses.
-            Cnn.Execute("Update t_Employee set FName_Spell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from t_Employee Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
+            Cnn.Execute("Update t_Employee set FName_Spell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from t_Employee Where FID=" & e.ItemID), String))) & "' Where FID=" & e.ItemID)
         ElseIf e.ItemClassID = "Mat" Then
-            Cnn.Execute("Update Base_Materiel set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Materiel Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
+            Cnn.Execute("Update Base_Materiel set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Materiel Where FID=" & e.ItemID), String))) & "' Where FID=" & e.ItemID)
         ElseIf e.ItemClassID = "Dye" Then
-            Cnn.Execute("Update Base_Dye set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Dye Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
+            Cnn.Execute("Update Base_Dye set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FName from Base_Dye Where FID=" & e.ItemID), String))) & "' Where FID=" & e.ItemID)
         ElseIf e.ItemClassID = "Client" Then
-            Cnn.Execute("Update Base_Client set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Client Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
+            Cnn.Execute("Update Base_Client set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Client Where FID=" & e.ItemID), String))) & "' Where FID=" & e.ItemID)
         ElseIf e.ItemClassID = "Provider" Then
-            Cnn.Execute("Update Base_Provider set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Provider Where FID=" & CType(e.ItemID, String)), String))) & "' Where FID=" & CType(e.ItemID, String))
+            Cnn.Execute("Update Base_Provider set FNameSpell='" & EasyFC.SQLEncode(EasyFC.GetChineseSpell(CType(Cnn.GetSingleValue("Select FShortName from Base_Provider Where FID=" & e.ItemID), String))) & "' Where FID=" & e.ItemID)
         End If
 
     End Sub
