@@ -60,12 +60,10 @@ Module ModMain
             EasyPrint.UserID = UserID
             EasyMenu.UserID = UserID
             EasyMenu.Connection = Cnn
-            If True Then
-                Dim frm As frmMain = New frmMain
-                ' ShowDialog runs the message loop until the main window closes; then Main returns
-                ' and the program exits.
-                frm.ShowDialog()
-            End If
+            Dim frm As frmMain = New frmMain
+            ' ShowDialog runs the message loop until the main window closes; then Main returns
+            ' and the program exits.
+            frm.ShowDialog()
         End If
     End Sub
 End Module
